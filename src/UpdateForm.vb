@@ -157,7 +157,7 @@ Friend Class UpdateForm
 			If ErrorCode = 0 And combSrvrs.Text <> "" Then Exit For
 		Next i
 		' After five failed searches i is 6.
-		If i >= 5 Then
+		If i > 5 Then
 			txtResults.Text = txtResults.Text & NewLine & "Unable to AutoFind the UUT, trying the default IP " & Str(i)
 			txtResults.Refresh()
 			combSrvrs.Text = "192.168.0.254"
@@ -195,7 +195,7 @@ Friend Class UpdateForm
 			Call FindSrvrs()
 			If ErrorCode = 0 And combSrvrs.Text <> "" Then Exit For
 		Next i
-		If i >= 5 Then 'Allow unit to reboot before accessing
+		If i > 5 Then 'Allow unit to reboot before accessing
 			txtResults.Text = txtResults.Text & NewLine & "Unable to AutoFind the UUT, trying the default IP " & Str(i)
 			txtResults.Refresh()
 			combSrvrs.Text = "192.168.0.254"
@@ -307,8 +307,8 @@ Friend Class UpdateForm
         End If
         Call disconnectEth488()
 
-        ' Falls back to the first found server; the list must not be empty, or the index throws.
-        If combSrvrs.Text = "" Then combSrvrs.Text = combSrvrs.Items(0)
+        ' Falls back to the first found server, where there is one.
+        If combSrvrs.Text = "" And combSrvrs.Items.Count > 0 Then combSrvrs.Text = combSrvrs.Items(0)
 
         server = combSrvrs.Text 'pick up server user wishes to link to
 
@@ -364,6 +364,7 @@ Friend Class UpdateForm
             ControllerType = "LAN"
             'Instrument is a 9009
             OldIDN = Instring
+        End If
 
             SNField = ""
             If InStr(Instring, "9009") <> 0 And InStr(Instring, "ICS") = 1 Then
@@ -475,13 +476,11 @@ Friend Class UpdateForm
                 End If
             Else
                 'Not a 9009
-                cmdLdFlash.Enabled = True 'Turn on LdFlash Button to allow servers to be updated
                 lblLinkErr.Visible = False
                 txtSvrResp.Text = "Alert!  Linked server is not a Contoso Model 9009"
                 txtSvrResp.Text = txtSvrResp.Text & NewLine & "This update does not apply to the connected unit, aborting the update"
                 Console.Beep()
             End If
-        End If
 
     End Sub
 	
@@ -531,10 +530,8 @@ Friend Class UpdateForm
 	Private Sub Tdelay(ByRef delaytime As Object)
 		
 		'delay time to allow IEEE commands to complete
-		Dim Starttime As Integer
-		' Starttime is an Integer, so Timer is rounded to a whole second. A 0.2 s delay can end at
-		' once or last up to about 0.7 s. The loop busy-waits on the UI thread, so the form does
-		' not repaint meanwhile.
+		Dim Starttime As Double
+		' The loop busy-waits on the UI thread, so the form does not repaint meanwhile.
 		Starttime = Timer
 		Do While Timer < Starttime + delaytime
 		Loop 
