@@ -6,6 +6,7 @@ Imports System.Reflection
 ''' Drives UpdateForm as a person would, on the stand-in unit of stubs/libvxi11.so.
 ''' </summary>
 Module FormDriver
+	Private Answering As Timer
 	Private ReadOnly UnitVariables() As String = {"VXI11_SERVERS", "VXI11_MODEL", "VXI11_SN", "VXI11_REV", "VXI11_DATE", "VXI11_MAC", "VXI11_USER_IDN"}
 
 	''' <summary>
@@ -40,12 +41,14 @@ Module FormDriver
 	End Sub
 
 	''' <summary>
-	''' Answers the modal message boxes that open from now on, in turn, with the given results.
-	''' Returns their captions.
+	''' Answers the modal message boxes that open from now on, in turn, with the given results,
+	''' in place of the answers given before. Returns their captions.
 	''' </summary>
 	Function AnswerDialogs(ByVal ParamArray answers() As DialogResult) As List(Of String)
 		Dim shown As New List(Of String)
+		If Answering IsNot Nothing Then Answering.Dispose()
 		Dim timer As New Timer With {.Interval = 200}
+		Answering = timer
 		AddHandler timer.Tick,
 			Sub()
 				For Each open As Form In Application.OpenForms
