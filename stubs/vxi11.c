@@ -92,16 +92,17 @@ static int link_slot(int link)
 
 int findVXIserver(int entry, char *name)
 {
-	int count = 0, status;
+	int count = 0, status, found;
 	if (entry == 0) {
 		read_unit();
 		while (server_entry(count, NULL)) count++;
-		if (count) server_entry(0, name);
+		found = server_entry(0, name);
 		status = count;
 	} else {
-		status = server_entry(entry, name) ? 0 : -1;
+		found = server_entry(entry, name);
+		status = found ? 0 : -1;
 	}
-	fprintf(stderr, "vxi11: findVXIserver(%d) = %d %s\n", entry, status, status >= 0 ? name : "");
+	fprintf(stderr, "vxi11: findVXIserver(%d) = %d %s\n", entry, status, found ? name : "");
 	return status;
 }
 
@@ -111,7 +112,7 @@ short create_link(const char *server, int pad, int sad, int lock, int *link)
 	if (server[0] == 0 || strcmp(server, "0") == 0) {
 		if (connected) status = 0;
 	} else {
-		char name[256];
+		char name[512];
 		for (i = 0; server_entry(i, name); i++)
 			if (strcmp(name, server) == 0) { connected = 1; status = 0; break; }
 	}
