@@ -52,7 +52,7 @@ Public Class UpdateTests
 		Do Until DateAndTime.Timer Mod 1 >= 0.2 And DateAndTime.Timer Mod 1 < 0.3
 		Loop
 		Dim started = DateAndTime.Timer
-		GetType(UpdateForm).GetMethod("Tdelay", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(form, {0.5})
+		GetType(UpdateForm).GetMethod("Tdelay", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, {0.5})
 		Assert.InRange(DateAndTime.Timer - started, 0.45, 0.7)
 	End Sub
 End Class
