@@ -66,7 +66,7 @@ Friend Class UpdateForm
 		server = SPACE80S
 		ServerNum = findVXIserver(0, server)
 		If ServerNum = -1 Then 'no servers found
-			txtError.Text = "Find Server Error" & Str(ErrorCode) & " - Retry"
+			txtError.Text = "Find Server Error" & Str(ServerNum) & " - Retry"
 			txtError.Visible = True
 			Console.Beep()
 		ElseIf ServerNum = 0 Then 'no servers found
@@ -140,9 +140,11 @@ Friend Class UpdateForm
 			Exit Sub
 		End If
 		
-		' Commits the new flash content and reboots. cmdReboot_Click leaves both links at 0 and
-		' clears combSrvrs, so the unit must be found and relinked before any further command.
+		' Commits the new flash content and reboots; the update stops if either fails. cmdReboot_Click
+		' leaves both links at 0 and clears combSrvrs, so the unit must be found and relinked before
+		' any further command.
 		Call cmdReboot_Click(cmdReboot, New System.EventArgs())
+		If ErrorCode <> 0 Then Exit Sub
 		txtResults.Text = txtResults.Text & NewLine & "Waiting 20 seconds for unit to reboot"
 		txtResults.Refresh()
 		' ShowDialog blocks until Progress_frm is closed; the unit is not contacted during this
@@ -187,6 +189,7 @@ Friend Class UpdateForm
 		End If
 		
 		Call cmdReboot_Click(cmdReboot, New System.EventArgs())
+		If ErrorCode <> 0 Then Exit Sub
 		txtResults.Text = txtResults.Text & NewLine & "Waiting 20 seconds for unit to reboot"
 		txtResults.Refresh()
 		Progress_frm.ShowDialog()
@@ -336,7 +339,7 @@ Friend Class UpdateForm
         PrimaryAddress = 0 : SecondaryAddress = 0
         ' The second link becomes udlink, which carries the identity and calibration queries
         ' during the check.
-        ErrorCode = create_link(CStr(ServerIP), PrimaryAddress, SecondaryAddress, 0, Linknum)
+        ErrorCode = create_link(server, PrimaryAddress, SecondaryAddress, 0, Linknum)
         If ErrorCode <> 0 Then
             txtError.Text = "Create inst0 interface link error" & Str(ErrorCode) & " - Retry"
             txtError.Visible = True
@@ -533,7 +536,7 @@ Friend Class UpdateForm
 		Dim Starttime As Double
 		' The loop busy-waits on the UI thread, so the form does not repaint meanwhile.
 		Starttime = Timer
-		Do While Timer < Starttime + delaytime
+		Do While (Timer - Starttime + 86400) Mod 86400 < delaytime
 		Loop 
 	End Sub
 
@@ -770,9 +773,11 @@ Friend Class UpdateForm
         'Update diagnostic revision number
         CmdStr = "DIAG:REV " & WrtRevWrk
         Call Tout(budlink, CmdStr)
+        If ErrorCode <> 0 Then Exit Sub
         '
         CmdStr = "DIAG:SN " & SNstring
         Call Tout(budlink, CmdStr)
+        If ErrorCode <> 0 Then Exit Sub
         ' macaddr is the value read in cmdLink_Click before flashing.
         ErrorCode = mac_address(1, macaddr)
         If ErrorCode <> 0 Then
@@ -785,6 +790,7 @@ Friend Class UpdateForm
             'Restore the original user IDN value
             CmdStr = "CAL:IDN " & userIDN
             Call Tout(budlink, CmdStr)
+            If ErrorCode <> 0 Then Exit Sub
         End If
         'Read the IDN address string
         CmdStr = "DIAG:IDN?"
@@ -877,6 +883,7 @@ Friend Class UpdateForm
             If i = HFileCnt - 1 Then Exit For
             PgString = PgString & ":"
         Next i
+        reader.Close()
         ' The list goes to the unit as one colon-separated, NUL-terminated string: names a, b, c
         ' give "a:b:c" & vbNullChar.
         PgString = PgString & vbNullChar
@@ -970,7 +977,7 @@ Friend Class UpdateForm
         If InStr(s, "inst") <> 0 Then
             PB = 0
             SB = 0
-            ErrorCode = create_link(ip_address, PB, SB, 0, LinknumI)
+            ErrorCode = create_link(StrIP, PB, SB, 0, LinknumI)
             If ErrorCode <> 0 Then
                 txtError.Text = "Create link to inst0 error" & Str(ErrorCode) & " - Retry"
                 txtError.Visible = True
@@ -1009,7 +1016,7 @@ Friend Class UpdateForm
         server = SPACE80S
         ServerNum = findVXIserver(0, server)
         If ServerNum = -1 Then 'no servers found
-            txtError.Text = "Find Server Error" & Str(ErrorCode) & " - Retry"
+            txtError.Text = "Find Server Error" & Str(ServerNum) & " - Retry"
             txtError.Visible = True
             Console.Beep()
             Exit Sub

@@ -109,13 +109,9 @@ int findVXIserver(int entry, char *name)
 short create_link(const char *server, int pad, int sad, int lock, int *link)
 {
 	int i, status = -3;
-	if (server[0] == 0 || strcmp(server, "0") == 0) {
-		if (connected) status = 0;
-	} else {
-		char name[512];
-		for (i = 0; server_entry(i, name); i++)
-			if (strcmp(name, server) == 0) { connected = 1; status = 0; break; }
-	}
+	char name[512];
+	for (i = 0; server_entry(i, name); i++)
+		if (strcmp(name, server) == 0) { connected = 1; status = 0; break; }
 	if (status == 0) {
 		for (i = 0; i < MAXLINKS && links[i]; i++);
 		if (i == MAXLINKS) status = -1;

@@ -30,6 +30,24 @@ Public Class UpdateTests
 		form.Close()
 	End Sub
 
+	''' <summary>
+	''' The unit drops off the LAN once the firmware is flashed, so the commit before the reboot fails.
+	''' </summary>
+	<Fact>
+	Public Sub UpdateStopsWhenTheUnitCannotSaveBeforeItsReboot()
+		NewUnit()
+		Dim form = ShownForm()
+		FindAndLink(form)
+		AddHandler form.txtResults.TextChanged, Sub() If form.txtResults.Text.EndsWith("Flash_file Loaded") Then disconnectEth488()
+		Dim dialogs = AnswerDialogs(DialogResult.OK, DialogResult.No)
+		form.cmdLdFlash.PerformClick()
+		Assert.Equal({"WARNING!", "Load Standard HTML Pages"}, dialogs)
+		Assert.Equal("Device failed to save changes, Error-3", form.txtError.Text)
+		Assert.True(form.txtError.Visible)
+		Assert.EndsWith("Flash_file Loaded", form.txtResults.Text)
+		form.Close()
+	End Sub
+
 	<Fact>
 	Public Sub CancelAtTheWarningFlashesNothing()
 		NewUnit()
