@@ -914,7 +914,6 @@ Friend Class UpdateForm
         Dim StrIP As String
         Dim s As String
         Dim PB As Short, SB As Short
-        Dim ip_address As String = ""
         Dim err As Short
 
         'This routine redirects the link to inst0 after reboat using the last set IP address
