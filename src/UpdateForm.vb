@@ -648,15 +648,15 @@ Friend Class UpdateForm
 	''' write or read status, and callers must check it before using Instring. On a write failure
 	''' Instring keeps its previous value.
 	''' </summary>
-	Private Sub Tout(ByRef udlink As Integer, ByRef Outstring As String)
+	Private Sub Tout(ByRef link As Integer, ByRef Outstring As String)
 		
-		Dim Bytecnt, NumSent As Integer
-		Dim j, ReqCnt As Short
+		Dim Flags, BufferLength As Integer
+		Dim j As Short
 		
 		txtError.Visible = False
 		'Writes command to the instrument
-		Bytecnt = 8
-		ErrorCode = device_write(udlink, Bytecnt, Outstring & Chr(10))
+		Flags = 8
+		ErrorCode = device_write(link, Flags, Outstring & Chr(10))
 		If ErrorCode <> 0 Then
 			txtError.Text = "device Write Error" & Str(ErrorCode) & " CmdStr$= " & Outstring
 			txtError.Visible = True
@@ -668,13 +668,12 @@ Friend Class UpdateForm
 		MsgSentFlg = 1
 		'If the IEEE command has a "?" it is a query and must be read
 		If InStr(Outstring, "?") = 0 Then Exit Sub
-		ReqCnt = 10
-		Bytecnt = 128
-		' Instring serves as the receive buffer, preset to the 100 spaces of SPACE80S; NumSent
+		Flags = 128
+		' Instring serves as the receive buffer, preset to the 100 spaces of SPACE80S; BufferLength
 		' passes its length.
 		Instring = SPACE80S
-		NumSent = Len(Instring)
-		ErrorCode = device_read(udlink, Bytecnt, Instring, NumSent, CByte(Str(ReqCnt)))
+		BufferLength = Len(Instring)
+		ErrorCode = device_read(link, Flags, Instring, BufferLength, LineFeed)
 		If ErrorCode <> 0 Then
 			txtError.Text = "Device Read Error" & Str(ErrorCode) & " CmdStr$= " & Outstring
 			txtError.Visible = True
