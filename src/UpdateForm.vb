@@ -10,7 +10,7 @@ Imports Microsoft.VisualBasic
 Friend Class UpdateForm
 	Inherits System.Windows.Forms.Form
 	
-	Dim CmdStr, SPACE80S As String
+	Dim CmdStr, SPACE100S As String
 	Public ServerIP As Short
 	Public Linknum As Integer
 	Public LinknumI As Integer
@@ -63,7 +63,7 @@ Friend Class UpdateForm
 		
 		txtResults.Text = "FindServers: Wait while looking for VXI-11 Interfaces"
 		txtResults.Refresh()
-		server = SPACE80S
+		server = SPACE100S
 		ServerNum = findVXIserver(0, server)
 		If ServerNum = -1 Then 'no servers found
 			txtError.Text = "Find Server Error" & Str(ServerNum) & " - Retry"
@@ -601,7 +601,7 @@ Friend Class UpdateForm
         cmdExit.Enabled = True
         lblLinkErr.Visible = False
         ' Sets the buffer length used for server names and query replies.
-        SPACE80S = Space(100)
+        SPACE100S = Space(100)
         NewLine = vbCrLf
 
         txtModel.Text = "Firmware Update for Contoso Model " & Str(9009)
@@ -669,9 +669,9 @@ Friend Class UpdateForm
 		'If the IEEE command has a "?" it is a query and must be read
 		If InStr(Outstring, "?") = 0 Then Exit Sub
 		Flags = 128
-		' Instring serves as the receive buffer, preset to the 100 spaces of SPACE80S; BufferLength
+		' Instring serves as the receive buffer, preset to the 100 spaces of SPACE100S; BufferLength
 		' passes its length.
-		Instring = SPACE80S
+		Instring = SPACE100S
 		BufferLength = Len(Instring)
 		ErrorCode = device_read(link, Flags, Instring, BufferLength, LineFeed)
 		If ErrorCode <> 0 Then
@@ -1011,7 +1011,7 @@ Friend Class UpdateForm
 
         txtResults.Text = "FindServers: Wait while looking for VXI-11 Interfaces"
         txtResults.Refresh()
-        server = SPACE80S
+        server = SPACE100S
         ServerNum = findVXIserver(0, server)
         If ServerNum = -1 Then 'no servers found
             txtError.Text = "Find Server Error" & Str(ServerNum) & " - Retry"
