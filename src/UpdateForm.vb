@@ -566,20 +566,20 @@ Friend Class UpdateForm
     End Sub
 
     Private Sub cmdHelp_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdHelp.Click
-        Dim hlepFile As String
+        Dim helpFile As String
         Dim I As Short
-        hlepFile = Application.StartupPath
+        helpFile = Application.StartupPath
         ' Cuts the path before the first "bin" and its separator, so "C:\Tool\bin\Debug" gives
         ' "C:\Tool". A "bin" inside any folder name also matches.
-        If InStr(hlepFile, "bin") Then
-            I = InStr(hlepFile, "bin")
-            hlepFile = Mid(hlepFile, 1, I - 2)
+        If InStr(helpFile, "bin") Then
+            I = InStr(helpFile, "bin")
+            helpFile = Mid(helpFile, 1, I - 2)
         End If
 
-        System.Diagnostics.Process.Start(hlepFile & "\Help\VXI-11_AUpdate_Help.chm")
+        System.Diagnostics.Process.Start(helpFile & "\Help\VXI-11_AUpdate_Help.chm")
     End Sub
 
-    Private Sub frm1_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
+    Private Sub UpdateForm_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
 
         Dim n As Short, CurPage As Short, t As Short
 
@@ -626,7 +626,7 @@ Friend Class UpdateForm
 	''' </summary>
 	Private Sub Timer2_Tick(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles Timer2.Tick
 		
-		Dim Timeout As Integer
+		Dim BusStatus As Integer
 		'Keeps the links alive to prevent timeouts
 		If MsgSentFlg = 0 Then
 			' udlink takes precedence: it is locked with a 3000 timeout and released at once.
@@ -636,7 +636,7 @@ Friend Class UpdateForm
 				If ErrorCode = 0 Then ErrorCode = device_unlock(udlink)
 			Else
 				If budlink <> 0 Then
-					ErrorCode = queryBusStatus(budlink, 1, Timeout)
+					ErrorCode = queryBusStatus(budlink, 1, BusStatus)
 				End If
 			End If
 		End If
