@@ -110,7 +110,7 @@ Friend Class UpdateForm
 	''' </summary>
 	Private Sub cmdLdFlash_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdLdFlash.Click
 		Dim MsgBack As Short
-		Dim i As Short, J As Short
+		Dim i As Short
 		Dim newMacAddr As String
 		
 		MsgBack = MsgBox("This process will replace all 9009 program files.  Any interruption or power failure during the process may damage your unit", MsgBoxStyle.OkCancel, "WARNING!")
@@ -265,7 +265,6 @@ Friend Class UpdateForm
         ' newMacAddr is preset to 12 spaces as the receive buffer. Selector 0 reads the address;
         ' WriteRevision writes it with selector 1.
         ErrorCode = mac_address(0, newMacAddr)
-        J = Len(newMacAddr)
         If ErrorCode <> 0 Then
             txtError.Text = "MAC Address read error " & Str(ErrorCode)
             txtError.Visible = True
@@ -402,7 +401,7 @@ Friend Class UpdateForm
                     Instring = Mid(Instring, 2, length - L)
                 Next L
                 CurDate = CInt(Val(s))
-                NewDate = CInt(Val("161007"))
+                NewDate = 161007
                 length = Len(SNField)
                 If InStr(SNField, "S/N") <> 0 Then
                     ' Drops the "S/N" prefix: "S/N123456" (length 9) gives Mid(s, 4, 6) =
@@ -414,7 +413,6 @@ Friend Class UpdateForm
                     SNstring = SNField
                 End If
                 SNstring = LTrim(SNstring)
-                length = Len(SNstring)
                 ' Only a serial number of 6 or 7 characters lets the update go on; otherwise Prgm
                 ' Flash stays disabled.
                 If 7 >= Len(SNstring) And Len(SNstring) >= 6 Then
@@ -445,7 +443,6 @@ Friend Class UpdateForm
                             txtError.Visible = True
                             Console.Beep()
                         Else
-                            length = Len(macaddr)
                             ' The MAC address must come back as 12 characters before flashing is
                             ' offered.
                             If Len(macaddr) <> 12 Then
@@ -581,8 +578,6 @@ Friend Class UpdateForm
 
     Private Sub UpdateForm_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
 
-        Dim n As Short, CurPage As Short, t As Short
-
         HTMLFiles(0) = "404.html"
         HTMLFiles(1) = "501.html"
         HTMLFiles(2) = "index.html"
@@ -609,12 +604,9 @@ Friend Class UpdateForm
         txtError.Text = ""
         txtResults.Text = ""
 
-        t = 0
-        n = 0
         UpdateState = 0
         txtResults.Enabled = True
         txtError.Enabled = False
-        CurPage = 0
 
         ' Date command for the unit
         CmdStr = "CAL:DATE " & DateTime.Today
@@ -688,10 +680,6 @@ Friend Class UpdateForm
 		If j <> 0 Then Instring = Strings.Left(Instring, j - 1)
 	End Sub
 	Private Sub LdFlash()
-		
-		Dim StartDir As String
-		
-		StartDir = CurDir()
 		
 		ControllerType = "LAN"
 		
@@ -832,14 +820,11 @@ Friend Class UpdateForm
     End Sub
     Public Sub LoadHtmlPages()
 
-        Dim CurDir As String
         Dim i As Integer, n As Integer
         Dim LineStr As String
         Dim reader As System.IO.StreamReader
         Dim PgString As String
         Dim PgName As String
-
-        CurDir = System.IO.Directory.GetCurrentDirectory
 
         txtResults.Text = "UUT Firmware sucessfully programmed - starting HTML file load."
         txtResults.Refresh()
@@ -855,11 +840,9 @@ Friend Class UpdateForm
         ' the Model 9009 folder. ChDir("..") at the end restores the directory only if nothing in
         ' between throws.
         ChDir("Model 9009")
-        CurDir = System.IO.Directory.GetCurrentDirectory
         PgName = "html_list.txt"
         reader = New System.IO.StreamReader(PgName)
         PgString = ""
-        LineStr = ""
         'First line holds the number of files to load
         LineStr = reader.ReadLine
         ' The first line is the file count; the loop below reads that many names.
@@ -868,7 +851,6 @@ Friend Class UpdateForm
         ' Exit For after the name at HFileCnt - 1 limits the loop to HFileCnt names and leaves no
         ' trailing colon.
         For i = 0 To HFileCnt
-            LineStr = ""
             LineStr = reader.ReadLine
             If InStr(LineStr, Chr(13)) <> 0 Then  'Strip carriage return out of string
                 n = InStr(LineStr, Chr(13))
@@ -912,8 +894,6 @@ Friend Class UpdateForm
     Public Sub Relink()
         Dim StrIP As String
         Dim s As String
-        Dim PB As Short, SB As Short
-        Dim err As Short
 
         'This routine redirects the link to inst0 after reboat using the last set IP address
         txtError.Visible = False
@@ -943,7 +923,7 @@ Friend Class UpdateForm
         ' Only this address is accepted, so the update can resume only on a unit that came back at
         ' 192.168.0.254. The callers set it as the fallback when the search fails.
         If StrIP <> "192.168.0.254" Then
-            err = MsgBox("Use LAN Reset button to reset IP adress to 192.168.0.254 before starting this update", MsgBoxStyle.OkOnly, "Wrong IP address to start update process")
+            MsgBox("Use LAN Reset button to reset IP adress to 192.168.0.254 before starting this update", MsgBoxStyle.OkOnly, "Wrong IP address to start update process")
             Console.Beep()
             Exit Sub
         End If
@@ -973,9 +953,7 @@ Friend Class UpdateForm
         ' budlink is set only when the interface name contains "inst"; otherwise it stays 0 and
         ' the caller's retry loop tries again.
         If InStr(s, "inst") <> 0 Then
-            PB = 0
-            SB = 0
-            ErrorCode = create_link(StrIP, PB, SB, 0, LinknumI)
+            ErrorCode = create_link(StrIP, 0, 0, 0, LinknumI)
             If ErrorCode <> 0 Then
                 txtError.Text = "Create link to inst0 error" & Str(ErrorCode) & " - Retry"
                 txtError.Visible = True
