@@ -648,7 +648,7 @@ Friend Class UpdateForm
 		txtError.Visible = False
 		'Writes command to the instrument
 		Flags = 8
-		ErrorCode = device_write(link, Flags, Outstring & Chr(10))
+		ErrorCode = device_write(link, Flags, Outstring & vbLf)
 		If ErrorCode <> 0 Then
 			txtError.Text = "device Write Error" & Str(ErrorCode) & " CmdStr$= " & Outstring
 			txtError.Visible = True
@@ -676,7 +676,7 @@ Friend Class UpdateForm
 		' Trailing buffer padding is trimmed, then everything from the first line feed on is cut,
 		' leaving a single reply line.
 		Instring = RTrim(Instring)
-		j = InStr(Instring, Chr(10))
+		j = InStr(Instring, vbLf)
 		If j <> 0 Then Instring = Strings.Left(Instring, j - 1)
 	End Sub
 	Private Sub LdFlash()
@@ -852,12 +852,12 @@ Friend Class UpdateForm
         ' trailing colon.
         For i = 0 To HFileCnt
             LineStr = reader.ReadLine
-            If InStr(LineStr, Chr(13)) <> 0 Then  'Strip carriage return out of string
-                n = InStr(LineStr, Chr(13))
+            If InStr(LineStr, vbCr) <> 0 Then  'Strip carriage return out of string
+                n = InStr(LineStr, vbCr)
                 LineStr = Mid(LineStr, 1, n - 1)
             End If
-            If InStr(LineStr, Chr(10)) <> 0 Then  ' Strip line feed out of string
-                n = InStr(LineStr, Chr(10))
+            If InStr(LineStr, vbLf) <> 0 Then  ' Strip line feed out of string
+                n = InStr(LineStr, vbLf)
                 LineStr = Mid(LineStr, 1, n - 1)
             End If
             PgString = PgString & LineStr
