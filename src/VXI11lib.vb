@@ -69,10 +69,7 @@ Declare Function reload_factory Lib "VXI-11.dll" Alias "_reload_factory@0" () As
 Declare Function mac_address Lib "VXI-11.dll" Alias "_mac_address@8" (ByVal action As Integer, ByVal mac As String) As Short
 Declare Function flash_file Lib "VXI-11.dll" Alias "_flash_file@8" (ByVal image As Integer, ByVal filename As String) As Short
 Declare Function flash_file_internal Lib "VXI-11.dll" Alias "_flash_file_internal@4" (ByVal filename As String) As Short
-''' <summary>
-''' The VB name differs from the export name; the Alias string is what binds.
-''' </summary>
-Declare Function flash_websvc Lib "VXI-11.dll" Alias "_flash_webservice@4" (ByVal filename As String) As Short 'with 7583 WebService support
+Declare Function flash_webservice Lib "VXI-11.dll" Alias "_flash_webservice@4" (ByVal filename As String) As Short 'with 7583 WebService support
 Declare Function flash_9k_webservice Lib "VXI-11.dll" Alias "_flash_9k_webservice@4" (ByVal filename As String) As Short 'for 7583U WebService support
 Declare Function gpib_address Lib "VXI-11.dll" Alias "_gpib_address@8" (ByVal action As Integer, ByRef addr As Integer) As Short
 Declare Function system_controller Lib "VXI-11.dll" Alias "_system_controller@8" (ByVal action As Integer, ByRef mode As Integer) As Short
@@ -98,7 +95,7 @@ Declare Function device_unlock Lib "VXI-11.dll" Alias "_device_unlock@4" (ByVal 
 Declare Function setATN Lib "VXI-11.dll" Alias "_setATN@8" (ByVal link As Integer, ByVal mode As Integer) As Short
 Declare Function setREN Lib "VXI-11.dll" Alias "_setREN@8" (ByVal link As Integer, ByVal mode As Integer) As Short
 Declare Function queryBusStatus Lib "VXI-11.dll" Alias "_queryBusStatus@12" (ByVal link As Integer, ByVal typ As Integer, ByRef result As Integer) As Short
-Declare Function sendCmd Lib "VXI-11.dll" Alias "_sendCmd@8" (ByVal link As Integer, ByVal command_Renamed As String) As Short
+Declare Function sendCmd Lib "VXI-11.dll" Alias "_sendCmd@8" (ByVal link As Integer, ByVal command As String) As Short
 Declare Function devPresent Lib "VXI-11.dll" Alias "_devPresent@16" (ByVal link As Integer, ByRef present As Integer, ByVal pad As Integer, ByVal sad As Integer) As Short
 Declare Function busAddress Lib "VXI-11.dll" Alias "_busAddress@8" (ByVal link As Integer, ByRef address As Integer) As Short
 Declare Function findListeners Lib "VXI-11.dll" Alias "_findListeners@16" (ByVal link As Integer, ByRef addrs As Integer, ByRef results As Integer, ByVal limit As Integer) As Short
@@ -121,7 +118,7 @@ Public Const ParallelPollConfigureCommand As Short = &H5S
 ''' <summary>
 ''' 0x08 is the group execute trigger code.
 ''' </summary>
-Public Const GETT As Short = &H8S
+Public Const GroupExecuteTriggerCommand As Short = &H8S
 Public Const TakeControlCommand As Short = &H9S
 Public Const LocalLockoutCommand As Short = &H11S
 Public Const DeviceClearCommand As Short = &H14S
